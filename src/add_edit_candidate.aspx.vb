@@ -68,7 +68,8 @@ Public Class add_edit_candidate
                         ' The new row's c_id is taken as this maximum plus one, and it is read
                         ' before the insert. With a maximum of 41, the photo is saved as "42.jpg"
                         ' and the code becomes "VMH42QEW".
-                        last_id = CInt(db_exec_scalar(Qry(6)))
+                        Dim max_id As Object = db_exec_scalar(Qry(6))
+                        last_id = If(IsDBNull(max_id), 0, CInt(max_id))
                         db_exec(String.Format(Qry(1), sql_text(Request.Form("candidate_name")), sql_text(Request.Form("candidate_party")), sql_text(Request.Form("candidate_info")), sql_text(Me.img_ext)))
                         If Me.img_ext <> Nothing Then
                             Call upload_file(Me.file1, Server.MapPath(img_path_out), CStr(last_id + 1) & "." & Me.img_ext)

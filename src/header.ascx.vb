@@ -1,0 +1,4 @@
+Public Class header
+    Inherits System.Web.UI.UserControl
+
+End Class

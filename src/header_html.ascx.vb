@@ -1,0 +1,4 @@
+Public Class header_html
+    Inherits System.Web.UI.UserControl
+
+End Class

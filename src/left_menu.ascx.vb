@@ -1,0 +1,4 @@
+Public Class left_menu
+    Inherits System.Web.UI.UserControl
+
+End Class
