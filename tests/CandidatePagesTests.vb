@@ -1,8 +1,3 @@
-Imports System.Net
-Imports System.Net.Http
-Imports System.Text.RegularExpressions
-Imports Xunit
-
 ''' <summary>
 ''' The site that run.sh serves for the tests at SITE_URL, on a fresh database: the first two
 ''' candidates are added once, before any test, so that the first add meets an empty table.
