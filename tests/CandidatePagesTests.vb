@@ -1,6 +1,7 @@
 ''' <summary>
 ''' The site that run.sh serves for the tests at SITE_URL, on a fresh database: the first two
-''' candidates are added once, before any test, so that the first add meets an empty table.
+''' candidates are added once, before any test, so that the first add meets an empty table; the
+''' third is the one that the edit test changes.
 ''' </summary>
 Public Class Site
     Public ReadOnly Client As New HttpClient(New HttpClientHandler With {.AllowAutoRedirect = False}) With {
@@ -12,6 +13,7 @@ Public Class Site
     Public Sub New()
         FirstAdd = Post("add_edit_candidate.aspx", "add", "Ann O'Neil", "Green", "a.jpg", Jpg)
         SecondAdd = Post("add_edit_candidate.aspx", "add", "Bob Stone", "Red", "b.gif", Gif)
+        Post("add_edit_candidate.aspx", "add", "Dee Edit", "Green", "d.gif", Gif)
     End Sub
 
     Public Function GetText(ByVal path As String) As String
@@ -99,13 +101,13 @@ Public Class CandidatePagesTests
     <Fact>
     Public Sub SavingAnEditStoresTheNewValuesAndPhoto()
         Dim png As Byte() = {&H89, &H50, &H4E, &H47, 9}
-        Dim answer = site.Post("add_edit_candidate.aspx?action=edit&c_id=1", "edit", "Ann O'Neil", "Blue", "new.png", png)
+        Dim answer = site.Post("add_edit_candidate.aspx?action=edit&c_id=3", "edit", "Dee Edit", "Blue", "new.png", png)
         Assert.Equal(HttpStatusCode.Found, answer.StatusCode)
         Assert.EndsWith("manage_candidates.aspx?msg=redit", answer.Headers.Location.ToString())
-        Dim page = site.GetText("add_edit_candidate.aspx?action=edit&c_id=1")
+        Dim page = site.GetText("add_edit_candidate.aspx?action=edit&c_id=3")
         Assert.Contains("name=""candidate_party"" value=""Blue""", page)
-        Assert.Contains("<img src=""candidate_images/1.png""", page)
-        Assert.Equal(png, site.Client.GetByteArrayAsync("candidate_images/1.png").Result)
+        Assert.Contains("<img src=""candidate_images/3.png""", page)
+        Assert.Equal(png, site.Client.GetByteArrayAsync("candidate_images/3.png").Result)
     End Sub
 
     <Fact>
