@@ -23,7 +23,7 @@ trap 'kill $fcgi $ngx 2>/dev/null; wait; rm -rf "$run"' EXIT
 for i in {1..60}; do (exec 3<>/dev/tcp/127.0.0.1/$FCGI_PORT) 2>/dev/null && break; sleep 1; done
 echo "http://127.0.0.1:$PORT/add_edit_candidate.aspx"
 if [ "$1" = test ]; then
-  SITE_URL=http://127.0.0.1:$PORT/ dotnet test tests
+  SITE_URL=http://127.0.0.1:$PORT/ SITE_DB=$SITE/voting.mdb dotnet test tests
 else
   wait $fcgi
 fi

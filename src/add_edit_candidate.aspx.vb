@@ -50,6 +50,7 @@ Public Class add_edit_candidate
             Qry(4) = " select count(*) from candidate where candidate_name='{0}'"
             Qry(5) = " update candidate set candidate_id='{0}' where c_id={1}"
             Qry(6) = " SELECT max(c_id) FROM candidate"
+            Qry(7) = " SELECT max(c_id) FROM candidate where candidate_name=?"
             If Request.Form("action") = "add" Then
 
 
@@ -65,19 +66,23 @@ Public Class add_edit_candidate
                     If Me.img_ext <> Nothing AndAlso Not is_image_extension(Me.img_ext) Then
                         mesg_out = "Please upload an image file for the candidate photo."
                     Else
-                        ' The new row's c_id is taken as this maximum plus one, and it is read
-                        ' before the insert. With a maximum of 41, the photo is saved as "42.jpg"
-                        ' and the code becomes "VMH42QEW".
+                        ' The maximum c_id is read before the insert, and the new row's c_id after
+                        ' it, by its name, which the check above keeps unique: the autonumber is
+                        ' not always the maximum plus one. With a new c_id of 42, the photo is
+                        ' saved as "42.jpg" and the code becomes "VMH42QEW".
                         Dim max_id As Object = db_exec_scalar(Qry(6))
                         last_id = If(IsDBNull(max_id), 0, CInt(max_id))
                         db_exec(String.Format(Qry(1), sql_text(Request.Form("candidate_name")), sql_text(Request.Form("candidate_party")), sql_text(Request.Form("candidate_info")), sql_text(Me.img_ext)))
+                        comm.Parameters.AddWithValue("candidate_name", Request.Form("candidate_name"))
+                        Dim new_id As String = CStr(db_exec_scalar(Qry(7)))
+                        comm.Parameters.Clear()
                         If Me.img_ext <> Nothing Then
-                            Call upload_file(Me.file1, Server.MapPath(img_path_out), CStr(last_id + 1) & "." & Me.img_ext)
+                            Call upload_file(Me.file1, Server.MapPath(img_path_out), new_id & "." & Me.img_ext)
                         End If
                         ' When last_id is 0, no candidate code is written for the new row.
                         If (last_id <> 0) Then
-                            cand_id = "VMH" & CStr(last_id + 1) & "QEW"
-                            db_exec(String.Format(Qry(5), cand_id, last_id + 1))
+                            cand_id = "VMH" & new_id & "QEW"
+                            db_exec(String.Format(Qry(5), cand_id, new_id))
                         End If
                         Response.Redirect("manage_candidates.aspx?msg=radd")
                     End If
@@ -93,6 +98,10 @@ Public Class add_edit_candidate
                         ' The file is named after the row's c_id, as in the add branch, so a new
                         ' upload with the same extension overwrites the earlier photo.
                         Call upload_file(Me.file1, Server.MapPath(img_path_out), to_id(Request.QueryString("c_id")) & "." & Me.img_ext)
+                    Else
+                        ' With no new photo, the stored extension is written back.
+                        Call db_fill_table(Me.d_list, String.Format(Qry(3), to_id(Request.QueryString("c_id"))))
+                        If (Me.d_list.Rows.Count > 0) Then Me.img_ext = CStr(Me.d_list.Rows(0)("candidate_img_ext"))
                     End If
                     ' The argument order must match the placeholders in Qry(2): {3} is c_id and
                     ' {4} is the image extension.
@@ -162,7 +171,9 @@ Public Class add_edit_candidate
             closeconn()
             Return tmp_int
         Catch ex As Exception
-
+            Throw
+        Finally
+            closeconn()
         End Try
     End Function
 
@@ -198,7 +209,7 @@ Public Class add_edit_candidate
             da.SelectCommand = comm
             da.Fill(dt)
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
 
@@ -208,8 +219,8 @@ Public Class add_edit_candidate
 
     Public Function get_file_extension(ByRef inputfile As HtmlControls.HtmlInputFile)
         If (inputfile.PostedFile.FileName.Length > 0) Then
-            ' Substring(1) drops the leading dot, so "Photo.JPG" gives "jpg".
-            Return Path.GetExtension(inputfile.PostedFile.FileName).ToLower.Substring(1)
+            ' TrimStart drops the leading dot, so "Photo.JPG" gives "jpg" and "Photo" gives "".
+            Return Path.GetExtension(inputfile.PostedFile.FileName).ToLower.TrimStart("."c)
         End If
         Return ""
     End Function

@@ -40,6 +40,12 @@ Namespace System.Data.OleDb
             End Set
         End Property
 
+        Public ReadOnly Property Parameters As Mono.Data.Sqlite.SqliteParameterCollection
+            Get
+                Return Inner.Parameters
+            End Get
+        End Property
+
         Public Function ExecuteNonQuery() As Integer
             Return Inner.ExecuteNonQuery()
         End Function

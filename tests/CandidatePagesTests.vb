@@ -30,7 +30,9 @@ Public Class Site
         form.Add(New StringContent(name), "candidate_name")
         form.Add(New StringContent(party), "candidate_party")
         form.Add(New StringContent("info of " & name), "candidate_info")
-        form.Add(New ByteArrayContent(file), "file1", fileName)
+        Dim part As New ByteArrayContent(file)
+        part.Headers.Add("Content-Disposition", $"form-data; name=""file1""; filename=""{fileName}""")
+        form.Add(part)
         Return Client.PostAsync(path, form).Result
     End Function
 
@@ -72,6 +74,11 @@ Public Class CandidatePagesTests
         Assert.Equal({"VMH2QEW", "Bob Stone", "Red"}, rows(1))
         Assert.Equal(site.Jpg, site.Client.GetByteArrayAsync("candidate_images/1.jpg").Result)
         Assert.Equal(site.Gif, site.Client.GetByteArrayAsync("candidate_images/2.gif").Result)
+        site.Post("add_edit_candidate.aspx", "add", "Eve Gone", "Red", "e.gif", site.Gif)
+        Process.Start("sqlite3", {Environment.GetEnvironmentVariable("SITE_DB"), "delete from candidate where c_id=4"}).WaitForExit()
+        site.Post("add_edit_candidate.aspx", "add", "Fay New", "Red", "f.jpg", site.Jpg)
+        Assert.Equal({"VMH5QEW", "Fay New", "Red"}, site.Listed().Last())
+        Assert.Equal(site.Jpg, site.Client.GetByteArrayAsync("candidate_images/5.jpg").Result)
     End Sub
 
     <Fact>
@@ -108,6 +115,10 @@ Public Class CandidatePagesTests
         Assert.Contains("name=""candidate_party"" value=""Blue""", page)
         Assert.Contains("<img src=""candidate_images/3.png""", page)
         Assert.Equal(png, site.Client.GetByteArrayAsync("candidate_images/3.png").Result)
+        site.Post("add_edit_candidate.aspx?action=edit&c_id=3", "edit", "Dee Edit", "Red", "", {})
+        answer = site.Post("add_edit_candidate.aspx?action=edit&c_id=3", "edit", "Dee Edit", New String("x"c, 256), "", {})
+        Assert.Equal(HttpStatusCode.OK, answer.StatusCode)
+        Assert.Contains("<img src=""candidate_images/3.png""", site.GetText("add_edit_candidate.aspx?action=edit&c_id=3"))
     End Sub
 
     <Fact>
