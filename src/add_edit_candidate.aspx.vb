@@ -60,7 +60,7 @@ Public Class add_edit_candidate
                     mesg_out = "Candidate Name is aleady present.please enter another name."
                 Else
 
-                    Me.img_ext = CObj(get_file_extension(Me.file1))
+                    Me.img_ext = get_file_extension(Me.file1)
                     ' An empty extension means no photo was posted, which is allowed. Only a
                     ' non-empty extension that is not an image type is rejected.
                     If Me.img_ext <> Nothing AndAlso Not is_image_extension(Me.img_ext) Then
@@ -89,7 +89,7 @@ Public Class add_edit_candidate
                 End If
             ElseIf Request.Form("action") = "edit" Then
 
-                Me.img_ext = CObj(get_file_extension(Me.file1))
+                Me.img_ext = get_file_extension(Me.file1)
 
                 If Me.img_ext <> Nothing AndAlso Not is_image_extension(Me.img_ext) Then
                     mesg_out = "Please upload an image file for the candidate photo."
@@ -122,7 +122,7 @@ Public Class add_edit_candidate
 
         Catch ex As Exception
             ' Any failure on this page ends up here and shows only its message text.
-            Response.Write(ex.Message.ToString)
+            Response.Write(ex.Message)
         End Try
 
     End Sub
