@@ -42,7 +42,6 @@ Public Class add_edit_candidate
             Dim Qry(7) As String
             Dim last_id As Integer = 0
             Dim cand_id As String = ""
-            Dim tmp_int As Integer = 0
 
             Qry(1) = " insert into candidate (candidate_name,candidate_party,candidate_info,candidate_img_ext) values('{0}','{1}','{2}','{3}')"
             Qry(2) = " update candidate set candidate_name='{0}',candidate_party='{1}',candidate_info='{2}',candidate_img_ext='{4}' where c_id={3}"
